@@ -1,0 +1,8 @@
+internal sealed class HuffmanTrees
+{
+    internal HuffmanNode LiteralTree;
+    internal HuffmanNode DistanceTree;
+    public HuffmanTrees()
+    {
+    }
+}

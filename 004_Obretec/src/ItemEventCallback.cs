@@ -1,0 +1,3 @@
+using System.Windows;
+
+internal delegate void ItemEventCallback(object sender, NavigationPaneStateEventArgs e);

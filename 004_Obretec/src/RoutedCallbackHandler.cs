@@ -1,0 +1,3 @@
+using System.Windows;
+
+internal delegate void RoutedCallbackHandler(object sender, RoutedEventArgs e);

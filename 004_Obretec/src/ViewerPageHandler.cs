@@ -1,0 +1,3 @@
+using Obretec.PageManager;
+
+internal delegate void ViewerPageHandler(ViewerPage page);
