@@ -332,7 +332,7 @@ Public Module modFile
 
 		Dim c As Char() = Path.GetInvalidPathChars
 		For Each ic As Char In c
-			Folder.Replace(CStr(ic), "_")
+			Folder = Folder.Replace(CStr(ic), "_")
 		Next
 
 		If NoDots Then
@@ -558,7 +558,7 @@ Public Module modFile
 		Dim BitmapSource As ImageSource = Nothing
 
 		If IO.File.Exists(File) Then
-			Using icon As Drawing.Icon = GetFileIcon(File)
+			Using icon As System.Drawing.Icon = GetFileIcon(File)
 				BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(
 						 icon.Handle,
 						 System.Windows.Int32Rect.Empty,
@@ -569,13 +569,13 @@ Public Module modFile
 		Return BitmapSource
 	End Function
 
-	Public Function GetFileIcon(File As String) As Drawing.Icon
+	Public Function GetFileIcon(File As String) As System.Drawing.Icon
 
-		Dim icon As Drawing.Icon = Nothing
+		Dim icon As System.Drawing.Icon = Nothing
 
 		If IO.File.Exists(File) Then
 
-			icon = Drawing.Icon.ExtractAssociatedIcon(File)
+			icon = System.Drawing.Icon.ExtractAssociatedIcon(File)
 
 		End If
 
@@ -903,13 +903,13 @@ Public Module modFile
 
 							Dim receiveStream As IO.Stream = response.GetResponseStream()
 
-							Dim img As Drawing.Image = Drawing.Image.FromStream(receiveStream)
+							Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(receiveStream)
 
 							Dim iconImage = New BitmapImage()
 							iconImage.BeginInit()
 							Dim memoryStream = New IO.MemoryStream()
 							' Save to a memory stream...
-							img.Save(memoryStream, Drawing.Imaging.ImageFormat.Bmp)
+							img.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Bmp)
 							' Rewind the stream...
 							memoryStream.Seek(0, IO.SeekOrigin.Begin)
 							' Tell the WPF image to use this stream...
@@ -918,7 +918,7 @@ Public Module modFile
 
 							' The decoded image is round-tripped through a GDI+ Bitmap so
 							' MakeTransparent can be applied before it becomes a WPF image again.
-							Dim bm As Drawing.Bitmap = GetBitmapFromBitmapSource(iconImage)
+							Dim bm As System.Drawing.Bitmap = GetBitmapFromBitmapSource(iconImage)
 							With bm
 								.MakeTransparent()
 							End With
@@ -959,7 +959,7 @@ Public Module modFile
 
 			Else
 				Try
-					Using icon As Drawing.Icon = GetShellIcon(Path)
+					Using icon As System.Drawing.Icon = GetShellIcon(Path)
 						ImageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(
 								 icon.Handle,
 								 System.Windows.Int32Rect.Empty,
@@ -973,7 +973,7 @@ Public Module modFile
 		Return ImageSource
 	End Function
 
-	Public Function GetShellIcon(Path As String) As Drawing.Icon
+	Public Function GetShellIcon(Path As String) As System.Drawing.Icon
 
 		'Returns the icon that that is associated with the link path
 		'"A link path is the path to a shell link file and doesn't
@@ -998,7 +998,7 @@ Public Module modFile
 			' reflection to wrap the icon handle the shell returned in fi.
 			Dim args() As System.Type = New Type() {GetType(IntPtr)}
 			Dim icon_from_handle As System.Reflection.ConstructorInfo =
-			GetType(Drawing.Icon).GetConstructor(
+			GetType(System.Drawing.Icon).GetConstructor(
 			System.Reflection.BindingFlags.NonPublic Or
 			System.Reflection.BindingFlags.Instance, Nothing, args,
 			Nothing)
@@ -1006,7 +1006,7 @@ Public Module modFile
 			Dim arguments() As Object = New Object() {
 			fi.IconHandle}
 
-			Dim icon As Drawing.Icon = icon_from_handle.Invoke(arguments)
+			Dim icon As System.Drawing.Icon = icon_from_handle.Invoke(arguments)
 			Return icon
 
 		End If
@@ -1209,7 +1209,7 @@ Public Module modFile
 
 	End Function
 
-	Public Function CloudFolderImage(Optional CloudFolderId As CloudFolderIdConstants = 0) As Drawing.Image
+	Public Function CloudFolderImage(Optional CloudFolderId As CloudFolderIdConstants = 0) As System.Drawing.Image
 		Dim Path As String = Nothing
 
 		Select Case CloudFolderId
@@ -1230,7 +1230,7 @@ Public Module modFile
 
 		' Images are loaded from the Images folder beside the executable. FromFile keeps that file
 		' locked until the returned image is disposed.
-		Return Drawing.Image.FromFile(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Images", Path))
+		Return System.Drawing.Image.FromFile(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Images", Path))
 
 	End Function
 
