@@ -1,0 +1,51 @@
+// Stands in for the OLE DB provider and the database engine behind it: the work is handed on to
+// SQLite through Microsoft.Data.Sqlite. The connection string's Data Source names the SQLite file;
+// its Provider is ignored.
+using System.Data.Common;
+using Microsoft.Data.Sqlite;
+
+namespace System.Data.OleDb
+{
+    public sealed class OleDbConnection : DbConnection
+    {
+        private string connectionString;
+
+        public OleDbConnection(string connectionString)
+        {
+            ConnectionString = connectionString;
+        }
+
+        /// <summary>
+        /// The SQLite connection that does the work. It is not pooled, so Close closes the file
+        /// as the engine does.
+        /// </summary>
+        internal SqliteConnection Engine { get; private set; }
+
+        /// <summary>
+        /// Reads back the string as it was given, Provider included.
+        /// </summary>
+        public override string ConnectionString
+        {
+            get { return connectionString; }
+            set
+            {
+                connectionString = value;
+                DbConnectionStringBuilder given = new DbConnectionStringBuilder { ConnectionString = value };
+                SqliteConnectionStringBuilder engine = new SqliteConnectionStringBuilder { DataSource = (string)given["Data Source"], Pooling = false };
+                Engine = new SqliteConnection(engine.ConnectionString);
+            }
+        }
+
+        public override string Database => Engine.Database;
+        public override string DataSource => Engine.DataSource;
+        public override string ServerVersion => Engine.ServerVersion;
+        public override ConnectionState State => Engine.State;
+
+        public override void Open() => Engine.Open();
+        public override void Close() => Engine.Close();
+        public override void ChangeDatabase(string databaseName) => Engine.ChangeDatabase(databaseName);
+        public new OleDbCommand CreateCommand() => new OleDbCommand(null, this);
+        protected override DbCommand CreateDbCommand() => CreateCommand();
+        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) => throw new NotSupportedException("Transactions are not part of this stand-in.");
+    }
+}
