@@ -29,6 +29,10 @@ abstract class NavigationPageBase : Control, IBaseNavigationPage
 
     internal abstract void INTERNAL_InitializeForSelectedPageListControl();
 
+    internal abstract void AttachEvents();
+
+    public abstract void SetPrevPageState();
+
     /// <summary>
     /// Always returns null, so callers must handle a null list.
     /// </summary>

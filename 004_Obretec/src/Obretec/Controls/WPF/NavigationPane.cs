@@ -71,7 +71,7 @@ namespace Obretec.Controls.WPF
 
         private void CreateNavigationPaneControl()
         {
-            navigationPaneControl = new NavigationPaneControl(m_DocControlManager, m_DocumentView, m_Preferences);
+            navigationPaneControl = new NavigationPaneControl(this, m_DocControlManager, m_DocumentView, m_Preferences);
             // Handlers are removed before being added so that a repeated subscription on the same
             // control never runs a handler twice.
             navigationPaneControl.Loaded -= navigationPaneControl_Loaded;

@@ -50,7 +50,7 @@ namespace Obretec.Controls.WPF
         private ViewerPreferences viewerPref;
         internal static readonly RoutedEvent PageRemovedEvent;
         internal static readonly RoutedEvent StateChangedEvent;
-        private NavigationPane navPane = new NavigationPane();
+        private NavigationPane navPane;
         private DocControlManager docControlManager;
         private IView docView = null;
         private NavigationPaneState navigationPaneState;
@@ -64,8 +64,9 @@ namespace Obretec.Controls.WPF
         #endregion
 
         #region Constructor
-        public NavigationPaneControl(DocControlManager docControlManager, IView docView, ViewerPreferences viewPref)
+        public NavigationPaneControl(NavigationPane navPane, DocControlManager docControlManager, IView docView, ViewerPreferences viewPref)
         {
+            this.navPane = navPane;
             this.viewerPref = viewPref;
             this.docView = docView;
             this.docControlManager = docControlManager;

@@ -137,7 +137,7 @@ namespace Obretec.Controls.WPF
                 this.isBookmarkAbsent = false;
                 return;
             }
-
+            this.isBookmarkAbsent = true;
         }
 
         private void InvokeBookmark()
