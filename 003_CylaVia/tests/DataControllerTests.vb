@@ -84,6 +84,8 @@ Public Class DataControllerTests
         Dim Data As String = "Name" & vbTab & "Score" & vbCrLf & "Ann" & vbTab & "4"
 
         Assert.Equal("0", Jobs.Save(Method, "Select * From [Answers]", Data, False))
+        ' Without a key column in the select no update command can be built, so nothing is added.
+        Assert.Equal("0", Jobs.Save(Method, "Select [Name], [Score] From [Answers]", Data, True))
         Assert.Empty(ReadAnswers(Jobs))
         Assert.Equal("2", Jobs.Save(Method, "Select * From [Answers]", Data, True))
         Assert.Equal("2", Jobs.Save(Method, "Select [Id], [Score] From [Answers]", "Score" & vbCrLf & "7", True))
