@@ -9,6 +9,7 @@ namespace System.Data.OleDb
     public sealed class OleDbConnection : DbConnection
     {
         private string connectionString;
+        private string dataSource;
 
         public OleDbConnection(string connectionString)
         {
@@ -31,7 +32,8 @@ namespace System.Data.OleDb
             {
                 connectionString = value;
                 DbConnectionStringBuilder given = new DbConnectionStringBuilder { ConnectionString = value };
-                SqliteConnectionStringBuilder engine = new SqliteConnectionStringBuilder { DataSource = (string)given["Data Source"], Pooling = false };
+                dataSource = (string)given["Data Source"];
+                SqliteConnectionStringBuilder engine = new SqliteConnectionStringBuilder { DataSource = dataSource, Pooling = false };
                 Engine = new SqliteConnection(engine.ConnectionString);
             }
         }
@@ -41,7 +43,16 @@ namespace System.Data.OleDb
         public override string ServerVersion => Engine.ServerVersion;
         public override ConnectionState State => Engine.State;
 
-        public override void Open() => Engine.Open();
+        /// <summary>
+        /// SQLite expands |DataDirectory| only when the AppDomain value "DataDirectory" is set; else it
+        /// stands for the folder of the running program, as for the engine. It is read at each open.
+        /// </summary>
+        public override void Open()
+        {
+            if (State == ConnectionState.Closed)
+                Engine.ConnectionString = new SqliteConnectionStringBuilder { DataSource = AppDomain.CurrentDomain.GetData("DataDirectory") == null ? dataSource.Replace("|DataDirectory|", AppContext.BaseDirectory) : dataSource, Pooling = false }.ConnectionString;
+            Engine.Open();
+        }
         public override void Close() => Engine.Close();
         public override void ChangeDatabase(string databaseName) => Engine.ChangeDatabase(databaseName);
         public new OleDbCommand CreateCommand() => new OleDbCommand(null, this);
