@@ -31,10 +31,8 @@ namespace System.Data.OleDb
             set
             {
                 connectionString = value;
-                DbConnectionStringBuilder given = new DbConnectionStringBuilder { ConnectionString = value };
-                dataSource = (string)given["Data Source"];
-                SqliteConnectionStringBuilder engine = new SqliteConnectionStringBuilder { DataSource = dataSource, Pooling = false };
-                Engine = new SqliteConnection(engine.ConnectionString);
+                dataSource = (string)new DbConnectionStringBuilder { ConnectionString = value }["Data Source"];
+                Engine = new SqliteConnection();
             }
         }
 
@@ -44,13 +42,17 @@ namespace System.Data.OleDb
         public override ConnectionState State => Engine.State;
 
         /// <summary>
-        /// SQLite expands |DataDirectory| only when the AppDomain value "DataDirectory" is set; else it
-        /// stands for the folder of the running program, as for the engine. It is read at each open.
+        /// The SQLite file is named at each open. SQLite expands |DataDirectory| only when the AppDomain
+        /// value "DataDirectory" is set; else it stands for the folder of the running program, as for
+        /// the engine.
         /// </summary>
         public override void Open()
         {
             if (State == ConnectionState.Closed)
-                Engine.ConnectionString = new SqliteConnectionStringBuilder { DataSource = AppDomain.CurrentDomain.GetData("DataDirectory") == null ? dataSource.Replace("|DataDirectory|", AppContext.BaseDirectory) : dataSource, Pooling = false }.ConnectionString;
+            {
+                string file = AppDomain.CurrentDomain.GetData("DataDirectory") == null ? dataSource.Replace("|DataDirectory|", AppContext.BaseDirectory) : dataSource;
+                Engine.ConnectionString = new SqliteConnectionStringBuilder { DataSource = file, Pooling = false }.ConnectionString;
+            }
             Engine.Open();
         }
         public override void Close() => Engine.Close();
