@@ -1,9 +1,10 @@
 Public Class CommonDataController
-    Private Shared AdoConnection As OleDb.OleDbConnection = Nothing
+    <ThreadStatic> Private Shared AdoConnection As OleDb.OleDbConnection = Nothing
     ''' <summary>
-    ''' One connection is shared by all instances and callers. It is rebuilt only when the
-    ''' configured string differs, ignoring case. Any failure, including a missing "CommonConnData"
-    ''' entry, returns Nothing.
+    ''' One connection is shared by all instances and callers on the same thread, so callers on
+    ''' other threads never close or use it under each other. It is rebuilt, and the old one
+    ''' closed, only when the configured string differs, ignoring case. Any failure, including a
+    ''' missing "CommonConnData" entry, returns Nothing.
     ''' </summary>
     Friend Shared Function GetAdoConnection() As OleDb.OleDbConnection
         Try
@@ -14,6 +15,7 @@ Public Class CommonDataController
                     AdoConnection = New System.Data.OleDb.OleDbConnection(connStr)
                 Else
                     If Not AdoConnection.ConnectionString.Equals(connStr, StringComparison.InvariantCultureIgnoreCase) Then
+                        AdoConnection.Close()
                         AdoConnection = New System.Data.OleDb.OleDbConnection(connStr)
                     End If
                 End If
@@ -157,13 +159,20 @@ Public Class CommonDataController
                         If FieldNames.Length Then
                             Dim fieldNamess() As String = Split(FieldNames, vbTab)
                             For k = 0 To fieldNamess.Length - 1
-                                ' A name that is not a column raises. The rows built so far are
-                                ' then returned without the header line.
+                                ' A name that is not a column raises, and Nothing is returned.
                                 Dim dTy As Type = dt.Columns(fieldNamess(k)).DataType
-                                If dTy Is Type.GetType("System.Boolean") Then
+                                If dTy Is Type.GetType("System.Boolean") AndAlso Not IsDBNull(dt.Rows(j)(fieldNamess(k))) Then
                                     ' CInt of a Boolean gives -1 for True and 0 for False, so
-                                    ' flags go out as "-1" or "0".
+                                    ' flags go out as "-1" or "0". A null one goes out empty.
                                     rowData = rowData & vbTab & CInt(dt.Rows(j)(fieldNamess(k)))
+                                ElseIf dTy Is Type.GetType("System.String") Then
+                                    ' CR, LF and tab go out between Chr(11) marks, as the save side
+                                    ' reads them, so they do not break the tab and CRLF framing.
+                                    Dim stx As String = dt.Rows(j)(fieldNamess(k)).ToString
+                                    stx = Replace(stx, vbCr, Chr(11) & "CR" & Chr(11))
+                                    stx = Replace(stx, vbLf, Chr(11) & "LF" & Chr(11))
+                                    stx = Replace(stx, vbTab, Chr(11) & "TAB" & Chr(11))
+                                    rowData = rowData & vbTab & stx
                                 Else
                                     rowData = rowData & vbTab & dt.Rows(j)(fieldNamess(k))
                                 End If
@@ -179,6 +188,7 @@ Public Class CommonDataController
                     returnStr = FieldNames & returnStr
                 End If
             Catch ex As Exception
+                returnStr = Nothing
             End Try
         Else
         End If
@@ -299,9 +309,13 @@ Public Class CommonDataController
                                         cValue = (dTy Is Type.GetType("System.Decimal"))
                                         If cValue Then
                                             ' Decimal and other types get the raw text and rely on
-                                            ' the column's conversion. Empty or unparsable text
-                                            ' raises, and the method returns "0".
-                                            dr(fieldNames(i)) = clientDataFields(i)
+                                            ' the column's conversion; empty text stores a null.
+                                            ' Unparsable text raises, and the method returns "0".
+                                            If clientDataFields(i).Length Then
+                                                dr(fieldNames(i)) = clientDataFields(i)
+                                            Else
+                                                dr(fieldNames(i)) = DBNull.Value
+                                            End If
                                         Else
                                             cValue = (dTy Is Type.GetType("System.String"))
                                             If cValue Then
@@ -320,7 +334,11 @@ Public Class CommonDataController
                                                     dr(fieldNames(i)) = DBNull.Value
                                                 End If
                                             Else
-                                                dr(fieldNames(i)) = clientDataFields(i)
+                                                If clientDataFields(i).Length Then
+                                                    dr(fieldNames(i)) = clientDataFields(i)
+                                                Else
+                                                    dr(fieldNames(i)) = DBNull.Value
+                                                End If
                                             End If
                                         End If
                                     End If
@@ -442,7 +460,11 @@ Public Class CommonDataController
                                     Else
                                         cValue = (dTy Is Type.GetType("System.Decimal"))
                                         If cValue Then
-                                            dr(fieldNames(i)) = clientDataFields(i)
+                                            If clientDataFields(i).Length Then
+                                                dr(fieldNames(i)) = clientDataFields(i)
+                                            Else
+                                                dr(fieldNames(i)) = DBNull.Value
+                                            End If
                                         Else
                                             cValue = (dTy Is Type.GetType("System.String"))
                                             If cValue Then
@@ -456,7 +478,11 @@ Public Class CommonDataController
                                                     dr(fieldNames(i)) = DBNull.Value
                                                 End If
                                             Else
-                                                dr(fieldNames(i)) = clientDataFields(i)
+                                                If clientDataFields(i).Length Then
+                                                    dr(fieldNames(i)) = clientDataFields(i)
+                                                Else
+                                                    dr(fieldNames(i)) = DBNull.Value
+                                                End If
                                             End If
                                         End If
                                     End If

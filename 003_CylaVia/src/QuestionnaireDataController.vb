@@ -5,16 +5,17 @@ Imports System.Data
 Public Class QuestionnaireDataController
 
     ''' <summary>
-    ''' The data set is reused across Get calls. The last command text is kept so that Set can
-    ''' write to the same source.
+    ''' Each Get call that loads fills a new data set. The last command text is kept so that Set
+    ''' can write to the same source.
     ''' </summary>
     Private _UserDataSet As DataSet = New DataSet()
     Private _UserDataSetcmdText As String = Nothing
     ''' <summary>
-    ''' One connection is shared by every instance and every shared caller. Methods that close
-    ''' it affect all of them.
+    ''' One connection is shared by every instance and every shared caller on the same thread, so
+    ''' callers on other threads never close or use it under each other. Methods that close it
+    ''' affect all of its callers on that thread.
     ''' </summary>
-    Private Shared AdoConnection As OleDbConnection = Nothing
+    <ThreadStatic> Private Shared AdoConnection As OleDbConnection = Nothing
 
     Public Shared Function GetAdoConnection() As OleDbConnection
         ' The lookup is outside the Try, so a missing connection string entry raises an
@@ -25,9 +26,10 @@ Public Class QuestionnaireDataController
             If AdoConnection Is Nothing Then
                 AdoConnection = New OleDbConnection(MyConnString)
             Else
-                ' The shared connection is replaced when the configured string changes. The
-                ' comparison ignores case.
+                ' The shared connection is closed and replaced when the configured string
+                ' changes. The comparison ignores case.
                 If Not AdoConnection.ConnectionString.Equals(MyConnString, StringComparison.InvariantCultureIgnoreCase) Then
+                    AdoConnection.Close()
                     AdoConnection = New OleDbConnection(MyConnString)
                 End If
             End If
@@ -76,9 +78,12 @@ Public Class QuestionnaireDataController
             If _UserDataSetcmdText IsNot Nothing Then
                 Dim DataAdapter As OleDbDataAdapter = New OleDbDataAdapter(_UserDataSetcmdText, GetAdoConnection)
                 Try
-                    ' Clear removes rows but keeps the tables, so a refill does not duplicate
-                    ' rows.
-                    If _UserDataSet.Tables.Count <> 0 Then _UserDataSet.Clear()
+                    ' A fresh data set keeps the new fill from duplicating rows or merging into
+                    ' the previous query's tables.
+                    If _UserDataSet.Tables.Count <> 0 Then
+                        _UserDataSet.Clear()
+                        _UserDataSet = New DataSet()
+                    End If
                     Dim cb As OleDbCommandBuilder = New OleDbCommandBuilder(DataAdapter)
 
                     DataAdapter.Fill(_UserDataSet)
@@ -159,10 +164,19 @@ Public Class QuestionnaireDataController
                             Dim FieldList As String() = Split(FieldNames, vbTab)
                             For i As Integer = 0 To FieldList.Length - 1
                                 Dim FieldType As Type = Dt.Columns(FieldList(i)).DataType
-                                If FieldType = Type.GetType("System.Boolean") Then
+                                If FieldType = Type.GetType("System.Boolean") AndAlso Not IsDBNull(Dt.Rows(Rowindex)(FieldList(i))) Then
                                     ' Booleans are written as numbers: True gives -1 and False
-                                    ' gives 0.
+                                    ' gives 0. A null one is written empty.
                                     RowData &= vbTab & CInt(Dt.Rows(Rowindex)(FieldList(i)))
+                                ElseIf FieldType = Type.GetType("System.String") Then
+                                    ' Line breaks and tabs are written between vertical-tab
+                                    ' markers, as the save side reads them, so the line and field
+                                    ' format holds.
+                                    Dim TextValue As String = Dt.Rows(Rowindex)(FieldList(i)).ToString
+                                    TextValue = Replace(TextValue, vbCr, vbVerticalTab & "CR" & vbVerticalTab)
+                                    TextValue = Replace(TextValue, vbLf, vbVerticalTab & "LF" & vbVerticalTab)
+                                    TextValue = Replace(TextValue, vbTab, vbVerticalTab & "TAB" & vbVerticalTab)
+                                    RowData &= vbTab & TextValue
                                 Else
                                     RowData &= vbTab & Dt.Rows(Rowindex)(FieldList(i))
                                 End If
@@ -177,6 +191,8 @@ Public Class QuestionnaireDataController
                     Data = FieldNames & Data
                 End If
             Catch ex As Exception
+                ' A field name that is not in the result, or any other failure, gives Nothing.
+                Data = Nothing
             End Try
         End If
         Return Data
@@ -282,7 +298,11 @@ Public Class QuestionnaireDataController
                                         End If
                                     Else
                                         If DataType = Type.GetType("System.Decimal") Then
-                                            .item(FieldNames(i)) = FieldData(i)
+                                            If FieldData(i).Length <> 0 Then
+                                                .item(FieldNames(i)) = FieldData(i)
+                                            Else
+                                                .item(FieldNames(i)) = DBNull.Value
+                                            End If
                                         Else
                                             If DataType = Type.GetType("System.String") Then
                                                 If FieldData(i).Length <> 0 Then
@@ -300,7 +320,11 @@ Public Class QuestionnaireDataController
                                                 End If
 
                                             Else
-                                                .item(FieldNames(i)) = FieldData(i)
+                                                If FieldData(i).Length <> 0 Then
+                                                    .item(FieldNames(i)) = FieldData(i)
+                                                Else
+                                                    .item(FieldNames(i)) = DBNull.Value
+                                                End If
                                             End If
                                         End If
                                     End If
@@ -429,7 +453,11 @@ Public Class QuestionnaireDataController
                                         End If
                                     Else
                                         If DataType = Type.GetType("System.Decimal") Then
-                                            .item(FieldNames(i)) = FieldData(i)
+                                            If FieldData(i).Length <> 0 Then
+                                                .item(FieldNames(i)) = FieldData(i)
+                                            Else
+                                                .item(FieldNames(i)) = DBNull.Value
+                                            End If
                                         Else
                                             If DataType = Type.GetType("System.String") Then
                                                 If FieldData(i).Length <> 0 Then
@@ -443,7 +471,11 @@ Public Class QuestionnaireDataController
                                                 End If
 
                                             Else
-                                                .item(FieldNames(i)) = FieldData(i)
+                                                If FieldData(i).Length <> 0 Then
+                                                    .item(FieldNames(i)) = FieldData(i)
+                                                Else
+                                                    .item(FieldNames(i)) = DBNull.Value
+                                                End If
                                             End If
                                         End If
                                     End If

@@ -33,6 +33,8 @@ Public Class DataControllerTests
         Dim Jobs As New ControllerJobs(Kind)
         Dim Connection = NewDatabase(Jobs, ("Ann", 4, True), ("Bob", 5, False))
 
+        ' A query after another table's keeps only its own columns.
+        Jobs.UserDataSet("Answers")
         Dim Answers As DataTable = Jobs.UserDataSet("Select [Id], [Name] From [Answers] Where [Score] > 4").Tables(0)
         Assert.Equal(2, Answers.Columns.Count)
         Assert.Equal(Of Object)("Bob", Answers.Rows.Cast(Of DataRow).Single()("Name"))
@@ -69,6 +71,13 @@ Public Class DataControllerTests
         Assert.Equal("Score" & vbTab & "Name" & vbCrLf & "4" & vbTab & "Ann" & vbCrLf & "5" & vbTab & "Bob",
                      Jobs.GetRowDataBySqlAsString("Select * From [Answers]", "Score" & vbTab & "Name"))
         Assert.Null(Jobs.GetRowDataBySqlAsString("Select * From [Answers] Where [Score] > 5", ""))
+
+        ' Tabs and line breaks in text go out marked as the save side reads them, and a null flag
+        ' as an empty value; a field that is not in the result gives Nothing.
+        Execute(Jobs.Connect(), "INSERT INTO [Answers] ([Name]) VALUES (@v0)", "a" & vbTab & "b" & vbCrLf)
+        Assert.Equal("Name" & vbTab & "Done" & vbCrLf & "a" & Chr(11) & "TAB" & Chr(11) & "b" & Chr(11) & "CR" & Chr(11) & Chr(11) & "LF" & Chr(11) & vbTab,
+                     Jobs.GetRowDataBySqlAsString("Select * From [Answers] Where [Score] Is Null", "Name" & vbTab & "Done"))
+        Assert.Null(Jobs.GetRowDataBySqlAsString("Select * From [Answers]", "Name" & vbTab & "Missing"))
     End Sub
 
     <Theory>
@@ -115,11 +124,32 @@ Public Class DataControllerTests
         Assert.Equal(Of Object)(12.5D, Stored("Price"))
         Assert.Equal(Of Object)(2.5, Stored("Rate"))
 
-        Assert.Equal("1", Jobs.Save(Method, "Select * From [Answers]", "Name" & vbTab & "Score" & vbTab & "Done" & vbTab & "Due" & vbCrLf & vbTab & vbTab & vbTab, False))
+        Assert.Equal("1", Jobs.Save(Method, "Select * From [Answers]", Names & vbCrLf & vbTab & vbTab & vbTab & vbTab & vbTab, False))
         Stored = ReadAnswers(Jobs)(0)
-        Assert.All({"Name", "Score", "Done", "Due"}, Sub(Name) Assert.Equal(Of Object)(DBNull.Value, Stored(Name)))
+        Assert.All(Split(Names, vbTab), Sub(Name) Assert.Equal(Of Object)(DBNull.Value, Stored(Name)))
 
         Assert.Equal("0", Jobs.Save(Method, "Select * From [Answers]", "Score", False))
+    End Sub
+
+    <Theory>
+    <InlineData("Common")>
+    <InlineData("Questionnaire")>
+    Public Sub TwoCallersSavingAtOnceEachGetTheIdOfTheirOwnRow(Kind As String)
+        Dim Jobs As New ControllerJobs(Kind)
+        NewDatabase(Jobs)
+
+        Dim Saved As New Concurrent.ConcurrentBag(Of (Name As String, Id As String))
+        Task.WaitAll(Enumerable.Range(0, 2).Select(Function(Caller) Task.Run(
+            Sub()
+                For i As Integer = 1 To 50
+                    Dim Name As String = Caller & "-" & i
+                    Saved.Add((Name, Jobs.SaveRowDataBySql("Select * From [Answers] Where [Id] = 0", "Name" & vbCrLf & Name, True)))
+                Next
+            End Sub)).ToArray())
+
+        Dim Stored = ReadAnswers(Jobs).Cast(Of DataRow).ToDictionary(Function(Row) CStr(Row("Id")), Function(Row) CStr(Row("Name")))
+        Assert.Equal(100, Stored.Count)
+        Assert.All(Saved, Sub(Answer) Assert.Equal(Answer.Name, Stored.GetValueOrDefault(Answer.Id)))
     End Sub
 
     <Fact>
