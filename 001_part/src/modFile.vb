@@ -527,8 +527,9 @@ Public Module modFile
 		Dim Success As Boolean
 
 		Try
-			' The bytes are written as given and replace any existing content.
-			IO.File.WriteAllBytes(File, Text)
+			' The bytes are written as given. They replace any existing content, or with Append
+			' follow it.
+			My.Computer.FileSystem.WriteAllBytes(File, Text, Append)
 			Success = True
 		Catch ex As Exception
 			Success = False
@@ -657,7 +658,7 @@ Public Module modFile
 					' NewDirectoryName must be a bare name, not a path. The new full path is then
 					' rebuilt from the old parent.
 					My.Computer.FileSystem.RenameDirectory(Directory, NewDirectoryName)
-					Directory = IO.Directory.GetParent(Directory).ToString
+					Directory = IO.Directory.GetParent(RemoveBackslash(Directory)).ToString
 					Directory = IO.Path.Combine(Directory, NewDirectoryName)
 				Catch ex As Exception
 					Directory = Nothing
@@ -779,11 +780,11 @@ Public Module modFile
 			For Each fileSystemInfo As IO.FileSystemInfo In sourceDirectory.GetFileSystemInfos
 				Dim destinationFileName As String = Path.Combine(destinationPath, fileSystemInfo.Name)
 				If TypeOf fileSystemInfo Is IO.FileInfo Then
-					' Existing destination files are overwritten. An exception stops the copy and
-					' leaves whatever was copied so far.
+					' Existing destination files are overwritten. An exception, here or in a
+					' subfolder, stops the copy and leaves whatever was copied so far.
 					IO.File.Copy(fileSystemInfo.FullName, destinationFileName, True)
 				Else
-					CopyDirectory(fileSystemInfo.FullName, destinationFileName)
+					If Not CopyDirectory(fileSystemInfo.FullName, destinationFileName) Then Return False
 				End If
 			Next
 
@@ -897,9 +898,10 @@ Public Module modFile
 					Else
 
 						Dim request As WebRequest = WebRequest.Create(x)
+						Dim response As HttpWebResponse = Nothing
 						Try
 
-							Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+							response = CType(request.GetResponse(), HttpWebResponse)
 
 							Dim receiveStream As IO.Stream = response.GetResponseStream()
 
@@ -910,6 +912,7 @@ Public Module modFile
 							Dim memoryStream = New IO.MemoryStream()
 							' Save to a memory stream...
 							img.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Bmp)
+							img.Dispose()
 							' Rewind the stream...
 							memoryStream.Seek(0, IO.SeekOrigin.Begin)
 							' Tell the WPF image to use this stream...
@@ -929,6 +932,9 @@ Public Module modFile
 							ImageSource = iconImage
 
 						Catch ex As Exception
+						Finally
+							' Closing the response closes its stream and frees the connection.
+							If response IsNot Nothing Then response.Close()
 						End Try
 					End If
 
