@@ -627,6 +627,7 @@ Public Class SpiderChartPanel
                            DependencyProperty.Register("Lines", _
                            GetType(IEnumerable(Of ChartLine)), GetType(SpiderChartPanel), _
                            New FrameworkPropertyMetadata(Nothing, _
+                           FrameworkPropertyMetadataOptions.AffectsRender Or FrameworkPropertyMetadataOptions.AffectsArrange, _
                            New PropertyChangedCallback(AddressOf OnLinesChanged)))
 
     Private Shared Sub OnLinesChanged(ByVal d As DependencyObject, _
@@ -721,7 +722,9 @@ Public Class SpiderChartPanel
     Public Shared ReadOnly ShowAxisProperty As DependencyProperty = _
                            DependencyProperty.Register("ShowAxis", _
                            GetType(Boolean), GetType(SpiderChartPanel), _
-                           New FrameworkPropertyMetadata(False))
+                           New FrameworkPropertyMetadata(False, _
+                           FrameworkPropertyMetadataOptions.AffectsRender Or FrameworkPropertyMetadataOptions.AffectsArrange, _
+                           New PropertyChangedCallback(AddressOf OnShowAxisChanged)))
 
     Private Shared Sub OnShowAxisChanged(ByVal d As DependencyObject, _
                                       ByVal e As DependencyPropertyChangedEventArgs)
@@ -1111,9 +1114,10 @@ Public Class SpiderChartPanel
 
             'Get the angle for each point
             Dim AxisAngleInRadians As Double = ((360 / Children.Count) * (Math.PI / 180))
-            ' These positions always advance clockwise; Counterclockwise is not applied to the
-            ' axis circles. Charts other than spider are offset half a step to centre each circle
-            ' in its slice.
+            ' These positions run the same way as the data, counterclockwise when Counterclockwise
+            ' is set. Charts other than spider are offset half a step to centre each circle in its
+            ' slice.
+            If Counterclockwise Then AxisAngleInRadians = -AxisAngleInRadians
             Dim AxisAngleInRadiansOfCurrentItem As Double = 0
             Select Case ChartType
                 Case ChartTypeConstants.SpiderChart
@@ -1224,10 +1228,10 @@ Public Class SpiderChartPanel
                     dc.DrawEllipse(Nothing, SolidPen, CircleCenter, TickRadius, TickRadius)
                     ' The label sits just above the tick's 12 o'clock point.
                     TickPoint = New Point(TickPoint.X, TickPoint.Y - (LabelFontSize * 1.2))
-                    ' The label is the tick's share of the range and does not add Minimum. With
-                    ' Minimum 20, Maximum 120 and 10 ticks, the first ring reads 10. CInt rounds
-                    ' halves to even: a range of 25 over 10 ticks gives 2 (2.5), 5, 8 (7.5), 10.
-                    dc.DrawText(New FormattedText(" " & CInt((Maximum - Minimum) / Ticks * (i + 1)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black), TickPoint)
+                    ' The label is Minimum plus the tick's share of the range. With Minimum 20,
+                    ' Maximum 120 and 10 ticks, the first ring reads 30. CInt rounds halves to
+                    ' even: Minimum 0 and Maximum 25 over 10 ticks give 2 (2.5), 5, 8 (7.5), 10.
+                    dc.DrawText(New FormattedText(" " & CInt(Minimum + (Maximum - Minimum) / Ticks * (i + 1)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black), TickPoint)
                 Next
             Case ChartTypeConstants.SpiderChart
                 For i = 0 To Ticks - 1
@@ -1245,11 +1249,11 @@ Public Class SpiderChartPanel
                         TickPoint = LastPoint
                     Next
                     TickPoint = New Point(TickPoint.X, TickPoint.Y - (LabelFontSize * 1.2))
-                    dc.DrawText(New FormattedText(" " & CInt((Maximum - Minimum) / Ticks * (i + 1)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black), TickPoint)
+                    dc.DrawText(New FormattedText(" " & CInt(Minimum + (Maximum - Minimum) / Ticks * (i + 1)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black), TickPoint)
                 Next
             Case ChartTypeConstants.BarChart
                 ' There are Ticks+1 lines, counting both edges. A 500 px grid with 10 ticks gives
-                ' 50 px steps labelled 0 up to the range.
+                ' 50 px steps labelled Minimum up to Maximum.
                 Dim raster = ChartGridRect.Width / Ticks
                 ' Centres the labels vertically in the value-label strip.
                 Dim textAdjustY As Single = (ChartHorizontalAxisRect.Height - LabelFontSize) / 2
@@ -1264,7 +1268,7 @@ Public Class SpiderChartPanel
                     dc.DrawLine(DashedPen, linePointStart, linePointEnd)
 
                     linePointStart = New Point(locX, locY + textAdjustY)
-                    Dim axesLabelText As New FormattedText(CInt((Maximum - Minimum) / Ticks * (i)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black)
+                    Dim axesLabelText As New FormattedText(CInt(Minimum + (Maximum - Minimum) / Ticks * (i)).ToString(System.Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.GetCultureInfo("en-us"), FlowDirection.LeftToRight, LabelFont, LabelFontSize, Brushes.Black)
                     ' With no MaxTextWidth set, Center alignment centres the text on the draw
                     ' point, i.e. on the grid line.
                     axesLabelText.TextAlignment = TextAlignment.Center
@@ -1471,25 +1475,26 @@ Public Class SpiderChartPanel
         End If
 
         Dim AxisCount = Children.Count
-        ' This value is the angle per line in radians, e.g. 4 lines give pi/2. The next line
-        ' splits it evenly among the children. With no lines it is infinite, and the pie loop
-        ' below does not run.
+        ' This value is the angle per line in radians, e.g. 4 lines give pi/2. With no lines it
+        ' is infinite, and the pie loop below does not run. The next line is the angle per child
+        ' around the whole circle, e.g. 4 children give pi/2, negative when counterclockwise.
         Dim primaryAxisAngleInDegrees = 360 / LineCount * (Math.PI / 180)
-        Dim primaryAxisAngleInRadian = primaryAxisAngleInDegrees / Children.Count
+        Dim primaryAxisAngleInRadian = 360 / Children.Count * (Math.PI / 180)
+        If Counterclockwise Then primaryAxisAngleInRadian = -primaryAxisAngleInRadian
         Dim CenterPoint2 As Point = CenterPoint(finalSize)
         Select Case Me.ChartType
             Case ChartTypeConstants.PieChart
                 For i = 0 To LineCount - 1
-                    radian = i * primaryAxisAngleInDegrees
+                    radian = primaryAxisAngleInRadian / 2
 
-                    ' Each child is arranged once per line. The position from the last line is the
-                    ' one that stays. Positions here are measured from the middle of finalSize,
-                    ' not from CenterPoint.
+                    ' Each child is arranged once per line, each time in the same place: half a
+                    ' step into its own slice around CenterPoint, where OnRender draws its axis
+                    ' circle.
                     For Each CurrentElement As UIElement In Me.Children
                         Dim PointOnCircle As New Point(Math.Sin(radian) * AxisValuesRadius, -Math.Cos(radian) * AxisValuesRadius)
 
-                        Dim X = finalSize.Width / 2 + PointOnCircle.X
-                        Dim Y = finalSize.Height / 2 + PointOnCircle.Y
+                        Dim X = CenterPoint2.X + PointOnCircle.X
+                        Dim Y = CenterPoint2.Y + PointOnCircle.Y
                         Dim point As Point
                         point = New Point(X - (CurrentElement.DesiredSize.Width / 2), Y - (CurrentElement.DesiredSize.Height / 2))
                         CurrentElement.Arrange(New Rect(point.X, point.Y, CurrentElement.DesiredSize.Width, CurrentElement.DesiredSize.Height))
@@ -1500,6 +1505,7 @@ Public Class SpiderChartPanel
                 ' One step per child. Charts other than spider start half a step in, so labels sit
                 ' in the middle of their slice, matching the axis circles drawn in OnRender.
                 Dim primaryAxisAngleInDegrees1 = 360 / Children.Count * (Math.PI / 180)
+                If Counterclockwise Then primaryAxisAngleInDegrees1 = -primaryAxisAngleInDegrees1
                 If Not ChartType = ChartTypeConstants.SpiderChart Then
                     radian += primaryAxisAngleInDegrees1 / 2
                 End If
@@ -1625,6 +1631,7 @@ Public Class SpiderChartPanel
     Private Sub SpiderChartPanel_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
         AddHandler MouseLeftButtonUp, AddressOf Chart_MouseLeftButtonUp
         AddHandler MouseEnter, AddressOf Chart_MouseEnter
+        AddHandler MouseMove, AddressOf Chart_MouseEnter
         AddHandler MouseLeave, AddressOf Chart_MouseLeave
     End Sub
 
@@ -1676,9 +1683,9 @@ Public Class SpiderChartPanel
             t.IsOpen = False
         End If
 
-        ' Hit-testing runs only when the pointer enters the panel, not while it moves. All items
-        ' are checked against that entry position. Every match reopens the one shared tooltip, so
-        ' the last matching item decides its content.
+        ' Hit-testing runs when the pointer enters the panel and again as it moves. All items are
+        ' checked against the current position. Every match reopens the one shared tooltip, so the
+        ' last matching item decides its content.
         For Each drawItem1 In DrawItems
             ' Only items with a non-zero Rect are tested. Items built from a polygon keep the
             ' default Rect and never show a tooltip here.
