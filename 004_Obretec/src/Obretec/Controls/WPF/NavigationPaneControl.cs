@@ -20,14 +20,15 @@ namespace Obretec.Controls.WPF
         #region Fields
 
         /// <summary>
-        /// The list, the dictionary and the tab items are filled together in LoadPages and emptied
-        /// together in ClearPages, so they stay in step.
+        /// The list, the dictionary and the tab items are filled together in LoadPages, emptied
+        /// together in ClearPages and lose a page that turns out empty together, so they stay in
+        /// step.
         /// </summary>
         private List<NavigationPageBase> navigationPagesList = new List<NavigationPageBase>();
         /// <summary>
-        /// Holds the 1-based position of each page in the tab item list at the moment it was added;
-        /// SelectedNavigationPage and AttachHeaderButtonHandler subtract 1 to get a tab index. For
-        /// example, the third non-empty page stores 3 and maps to tab index 2.
+        /// Holds the 1-based position of each page in the tab item list, renumbered when a tab is
+        /// removed; SelectedNavigationPage subtracts 1 to get a tab index. For example, the third
+        /// non-empty page stores 3 and maps to tab index 2.
         /// </summary>
         private Dictionary<NavigationPageBase, int> navigationPagesDict = new Dictionary<NavigationPageBase, int>();
         private const string P_partTabControl = "tabControl";
@@ -405,6 +406,7 @@ namespace Obretec.Controls.WPF
             if (this.tabControlContentHolderList != null)
                 this.tabControlContentHolderList.Clear();
             this.NavigationPages.Clear();
+            this.navPane.Pages.Clear();
             navigationPagesDict.Clear();
             headerImageDict.Clear();
         }
@@ -501,11 +503,16 @@ namespace Obretec.Controls.WPF
             }
 
             NavigationPageBase cntrlContentHolder = e.Source as NavigationPageBase;
-            // Uses the index recorded when the page was added. If an earlier tab has already been
-            // removed, this stored position no longer matches the current list.
+            // The page list runs in step with the tab items, so its index is the tab's. The later
+            // pages move up one place.
             if (cntrlContentHolder.IsEmpty == true)//The controls get dynamically loaded to NaviPane  and hence this adding this check
             {
-                this.tabControlContentHolderList.RemoveAt(this.navigationPagesDict[cntrlContentHolder] - 1);
+                int index = this.navigationPagesList.IndexOf(cntrlContentHolder);
+                this.tabControlContentHolderList.RemoveAt(index);
+                this.navigationPagesList.RemoveAt(index);
+                this.navigationPagesDict.Remove(cntrlContentHolder);
+                foreach (NavigationPageBase page in this.navigationPagesList)
+                    this.navigationPagesDict[page] = this.navigationPagesList.IndexOf(page) + 1;
                 this.RaiseEvent(new RoutedEventArgs(PageRemovedEvent, this));
             }            
         }
