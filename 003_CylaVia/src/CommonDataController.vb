@@ -207,8 +207,8 @@ Public Class CommonDataController
                 Dim ds As DataSet = New DataSet()
                 oleDbDataAdapter.Fill(ds)
                 oleDbDataAdapter.Dispose()
-                ' This closes the shared connection for every holder. The next GetAdoConnection
-                ' call reopens it.
+                ' This closes the shared connection for every holder on this thread. The next
+                ' GetAdoConnection call reopens it.
                 dbCnn.Close()
                 Return ds
             Catch ex As Exception

@@ -45,7 +45,7 @@ Public Class QuestionnaireDataController
     End Function
 
     ''' <summary>
-    ''' Closes the shared connection unless it is already closed. The object itself is kept for
+    ''' Closes this thread's shared connection unless it is already closed. The object is kept for
     ''' reuse.
     ''' </summary>
     Public Shared Sub CloseAdoConnection()
