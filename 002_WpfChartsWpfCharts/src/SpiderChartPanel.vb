@@ -1475,10 +1475,8 @@ Public Class SpiderChartPanel
         End If
 
         Dim AxisCount = Children.Count
-        ' This value is the angle per line in radians, e.g. 4 lines give pi/2. With no lines it
-        ' is infinite, and the pie loop below does not run. The next line is the angle per child
-        ' around the whole circle, e.g. 4 children give pi/2, negative when counterclockwise.
-        Dim primaryAxisAngleInDegrees = 360 / LineCount * (Math.PI / 180)
+        ' The angle per child around the whole circle in radians, e.g. 4 children give pi/2,
+        ' negative when counterclockwise. With no lines the pie loop below does not run.
         Dim primaryAxisAngleInRadian = 360 / Children.Count * (Math.PI / 180)
         If Counterclockwise Then primaryAxisAngleInRadian = -primaryAxisAngleInRadian
         Dim CenterPoint2 As Point = CenterPoint(finalSize)
