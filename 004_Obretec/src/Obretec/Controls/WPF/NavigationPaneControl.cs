@@ -511,8 +511,8 @@ namespace Obretec.Controls.WPF
                 this.tabControlContentHolderList.RemoveAt(index);
                 this.navigationPagesList.RemoveAt(index);
                 this.navigationPagesDict.Remove(cntrlContentHolder);
-                foreach (NavigationPageBase page in this.navigationPagesList)
-                    this.navigationPagesDict[page] = this.navigationPagesList.IndexOf(page) + 1;
+                for (int later = index; later < this.navigationPagesList.Count; later++)
+                    this.navigationPagesDict[this.navigationPagesList[later]] = later + 1;
                 this.RaiseEvent(new RoutedEventArgs(PageRemovedEvent, this));
             }            
         }
