@@ -10,13 +10,13 @@ internal static class DeflateTables
         return new NotSupportedException("The resource decoder is withheld.");
     }
 
-    internal static HuffmanTrees uw => throw Withheld();
-    internal static int[] ux => throw Withheld();
-    internal static int[] va => throw Withheld();
-    internal static int[] vb => throw Withheld();
-    internal static HuffmanCode[] ve(int[] codeLengths) => throw Withheld();
-    internal static void vf(HuffmanCode[] codes) => throw Withheld();
-    internal static HuffmanTrees vg(HuffmanCode[] literalCodes, HuffmanCode[] distanceCodes) => throw Withheld();
-    internal static HuffmanNode vh(HuffmanCode[] codes) => throw Withheld();
-    internal static void vj(int symbol, out int baseLength, out int extraBits) => throw Withheld();
+    internal static HuffmanTrees FixedTrees => throw Withheld();
+    internal static int[] CodeLengthOrder => throw Withheld();
+    internal static int[] DistanceBases => throw Withheld();
+    internal static int[] DistanceExtraBits => throw Withheld();
+    internal static HuffmanCode[] CreateCodes(int[] codeLengths) => throw Withheld();
+    internal static void AssignCodes(HuffmanCode[] codes) => throw Withheld();
+    internal static HuffmanTrees BuildTrees(HuffmanCode[] literalCodes, HuffmanCode[] distanceCodes) => throw Withheld();
+    internal static HuffmanNode BuildTree(HuffmanCode[] codes) => throw Withheld();
+    internal static void GetLengthBase(int symbol, out int baseLength, out int extraBits) => throw Withheld();
 }

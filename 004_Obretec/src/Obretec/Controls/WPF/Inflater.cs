@@ -94,7 +94,7 @@ internal sealed class Inflater {
             else if (blockType == 1)
             {
                 storedRemaining = 0;
-                trees = DeflateTables.uw;
+                trees = DeflateTables.FixedTrees;
                 blockDone = false;
             }
             else if (blockType == 3)
@@ -102,7 +102,7 @@ internal sealed class Inflater {
                 HuffmanCode[] literalCodes, distanceCodes;
                 ReadDynamicCodes(reader, out literalCodes, out distanceCodes);
                 storedRemaining = 0;
-                trees = DeflateTables.vg(literalCodes, distanceCodes);
+                trees = DeflateTables.BuildTrees(literalCodes, distanceCodes);
                 blockDone = false;
             }
             blockEnd = reader.Position;
@@ -213,7 +213,7 @@ internal sealed class Inflater {
         private static int ReadLength(Inflater.BitReader reader, int symbol)
         {
             int baseLength, extraBits;
-            DeflateTables.vj(symbol, out baseLength, out extraBits);
+            DeflateTables.GetLengthBase(symbol, out baseLength, out extraBits);
             if (extraBits > 0)
             {
                 return baseLength + reader.ReadBits(extraBits);
@@ -224,8 +224,8 @@ internal sealed class Inflater {
         private static int ReadDistance(Inflater.BitReader reader, HuffmanNode tree)
         {
             int symbol = DecodeSymbol(reader, tree);
-            int baseDistance = DeflateTables.va[symbol];
-            int extraBits = DeflateTables.vb[symbol];
+            int baseDistance = DeflateTables.DistanceBases[symbol];
+            int extraBits = DeflateTables.DistanceExtraBits[symbol];
             if (extraBits <= 0)
             {
                 return baseDistance;
@@ -238,26 +238,26 @@ internal sealed class Inflater {
             int literalCount = reader.ReadBits(5) + 257;
             int distanceCount = reader.ReadBits(5) + 1;
             int codeLengthCount = reader.ReadBits(4) + 4;
-            int[] order = DeflateTables.ux;
+            int[] order = DeflateTables.CodeLengthOrder;
             int[] codeLengthLengths = new int[19];
             for (int index = 0; index < codeLengthCount; index++)
             {
                 codeLengthLengths[order[index]] = reader.ReadBits(3);
             }
-            HuffmanNode codeLengthTree = DeflateTables.vh(DeflateTables.ve(codeLengthLengths));
+            HuffmanNode codeLengthTree = DeflateTables.BuildTree(DeflateTables.CreateCodes(codeLengthLengths));
             int[] lengths = ReadCodeLengths(reader, codeLengthTree, literalCount + distanceCount);
             literalCodes = new HuffmanCode[literalCount];
             for (int index = 0; index < literalCount; index++)
             {
                 literalCodes[index].Symbol = lengths[index];
             }
-            DeflateTables.vf(literalCodes);
+            DeflateTables.AssignCodes(literalCodes);
             distanceCodes = new HuffmanCode[distanceCount];
             for (int index = 0; index < distanceCount; index++)
             {
                 distanceCodes[index].Symbol = lengths[index + literalCount];
             }
-            DeflateTables.vf(distanceCodes);
+            DeflateTables.AssignCodes(distanceCodes);
         }
 
         private static int[] ReadCodeLengths(Inflater.BitReader reader, HuffmanNode tree, int count)
