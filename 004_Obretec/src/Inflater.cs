@@ -1,20 +1,11 @@
 using System;
 using System.IO;
 
-namespace Obretec.Controls.WPF
-{
-    public delegate void DocumentLoadedEventHandler(object sender, DocumentLoadedEventArgs e);
-    public delegate void PageChangedEventHandler(object sender, PageChangedEventArgs e);
-    public delegate void ZoomChangedEventHandler(object sender, ZoomChangedEventArgs e);
-    public delegate void LastPageReadNotifier();
-    public delegate void PageCounterNotifier(int pageNumber, bool finished);
-}
-
 internal sealed class Inflater {
     public static void CopyStream(Stream input, Stream output)
     {
         byte[] buffer = new byte[4096];
-        Inflater.InflaterState state = new Inflater.InflaterState(input);
+        InflaterState state = new InflaterState(input);
         int read;
         while ((read = state.Read(buffer, 0, buffer.Length)) > 0)
         {
@@ -27,7 +18,7 @@ internal sealed class Inflater {
     }
 
     public sealed class InflaterState {
-        private Inflater.BitReader reader;
+        private BitReader reader;
         private HuffmanTrees trees;
         private bool finalBlock;
         private int storedRemaining;
@@ -36,13 +27,13 @@ internal sealed class Inflater {
         private bool finished;
         private int copyLength;
         private bool blockDone;
-        private Inflater.OutputWindow window = new Inflater.OutputWindow(32769);
+        private OutputWindow window = new OutputWindow(32769);
         private int blockType = -1;
         private int copyDistance = -1;
 
         public InflaterState(Stream input)
         {
-            reader = new Inflater.BitReader(input);
+            reader = new BitReader(input);
         }
 
         public int Read(byte[] buffer, int offset, int count)
@@ -197,7 +188,7 @@ internal sealed class Inflater {
             }
         }
 
-        private static int DecodeSymbol(Inflater.BitReader reader, HuffmanNode node)
+        private static int DecodeSymbol(BitReader reader, HuffmanNode node)
         {
             while (node != null && !node.IsLeaf)
             {
@@ -210,7 +201,7 @@ internal sealed class Inflater {
             return node.Symbol;
         }
 
-        private static int ReadLength(Inflater.BitReader reader, int symbol)
+        private static int ReadLength(BitReader reader, int symbol)
         {
             int baseLength, extraBits;
             DeflateTables.GetLengthBase(symbol, out baseLength, out extraBits);
@@ -221,7 +212,7 @@ internal sealed class Inflater {
             return baseLength;
         }
 
-        private static int ReadDistance(Inflater.BitReader reader, HuffmanNode tree)
+        private static int ReadDistance(BitReader reader, HuffmanNode tree)
         {
             int symbol = DecodeSymbol(reader, tree);
             int baseDistance = DeflateTables.DistanceBases[symbol];
@@ -233,7 +224,7 @@ internal sealed class Inflater {
             return baseDistance + reader.ReadBits(extraBits);
         }
 
-        private void ReadDynamicCodes(Inflater.BitReader reader, out HuffmanCode[] literalCodes, out HuffmanCode[] distanceCodes)
+        private void ReadDynamicCodes(BitReader reader, out HuffmanCode[] literalCodes, out HuffmanCode[] distanceCodes)
         {
             int literalCount = reader.ReadBits(5) + 257;
             int distanceCount = reader.ReadBits(5) + 1;
@@ -260,7 +251,7 @@ internal sealed class Inflater {
             DeflateTables.AssignCodes(distanceCodes);
         }
 
-        private static int[] ReadCodeLengths(Inflater.BitReader reader, HuffmanNode tree, int count)
+        private static int[] ReadCodeLengths(BitReader reader, HuffmanNode tree, int count)
         {
             int[] lengths = new int[count];
             for (int index = 0; index < count; index++)
