@@ -44,7 +44,7 @@ namespace Obretec.Controls.WPF
             this.view = docView;
         }
 
-        public static new List<string> SupportedDocumentTypes()
+        public static List<string> SupportedDocumentTypes()
         {
             List<string> lstTypes = new List<string>();
             lstTypes.Add("Obretec.Documents.PDF.PDF");
