@@ -166,12 +166,12 @@ Public Class CommonDataController
                                     ' flags go out as "-1" or "0". A null one goes out empty.
                                     rowData = rowData & vbTab & CInt(dt.Rows(j)(fieldNamess(k)))
                                 ElseIf dTy Is Type.GetType("System.String") Then
-                                    ' CR, LF and tab go out between Chr(11) marks, as the save side
-                                    ' reads them, so they do not break the tab and CRLF framing.
+                                    ' CR, LF and tab go out between vertical-tab marks, as the save
+                                    ' side reads them, so they do not break the tab and CRLF framing.
                                     Dim stx As String = dt.Rows(j)(fieldNamess(k)).ToString
-                                    stx = Replace(stx, vbCr, Chr(11) & "CR" & Chr(11))
-                                    stx = Replace(stx, vbLf, Chr(11) & "LF" & Chr(11))
-                                    stx = Replace(stx, vbTab, Chr(11) & "TAB" & Chr(11))
+                                    stx = Replace(stx, vbCr, vbVerticalTab & "CR" & vbVerticalTab)
+                                    stx = Replace(stx, vbLf, vbVerticalTab & "LF" & vbVerticalTab)
+                                    stx = Replace(stx, vbTab, vbVerticalTab & "TAB" & vbVerticalTab)
                                     rowData = rowData & vbTab & stx
                                 Else
                                     rowData = rowData & vbTab & dt.Rows(j)(fieldNamess(k))
@@ -226,8 +226,7 @@ Public Class CommonDataController
     Friend Function SaveRowDataBySql(ByVal Sql As String, ByVal Data As String, ByVal AddIfNotExists As Boolean) As String
         Dim returnVal As String = "0"
         Dim msgStr As String = ""
-        Dim msgErr As String = ""
-        Dim existed As Boolean = False
+        Dim addNewRow As Boolean = False
         Dim dbCnn As OleDb.OleDbConnection = GetAdoConnection()
         If dbCnn IsNot Nothing Then
             Try
@@ -237,7 +236,7 @@ Public Class CommonDataController
 
                 Dim oleDbDataAdapter As OleDb.OleDbDataAdapter
                 Dim ds As DataSet
-                Dim dt As New DataTable
+                Dim dt As DataTable
                 Dim cmd As OleDb.OleDbCommand
 
                 Dim dr As DataRow = Nothing
@@ -253,9 +252,9 @@ Public Class CommonDataController
                 Else
                     If AddIfNotExists Then
                         dr = dt.NewRow()
-                        ' Here existed marks a row that is new. It decides the Add below and
-                        ' whether the identity or the first column is returned.
-                        existed = True
+                        ' addNewRow decides the Add below and whether the identity or the
+                        ' first column is returned.
+                        addNewRow = True
                     End If
                 End If
 
@@ -271,9 +270,9 @@ Public Class CommonDataController
                         .BeginEdit()
                         For i = 0 To fieldNames.Length - 1
                             Dim dTy As Type = dt.Columns(fieldNames(i)).DataType
-                            Dim cValue As Boolean = (dTy Is Type.GetType("System.Boolean"))
+                            Dim typeMatches As Boolean = (dTy Is Type.GetType("System.Boolean"))
 
-                            If cValue Then
+                            If typeMatches Then
                                 If clientDataFields(i).Length Then
                                     ' CBool takes "True", "False" or a number, where 0 is False
                                     ' and any other number is True. This matches the -1 and 0 the
@@ -283,8 +282,8 @@ Public Class CommonDataController
                                     dr(fieldNames(i)) = DBNull.Value
                                 End If
                             Else
-                                cValue = (dTy Is Type.GetType("System.Int32"))
-                                If cValue Then
+                                typeMatches = (dTy Is Type.GetType("System.Int32"))
+                                If typeMatches Then
                                     If clientDataFields(i).Length Then
                                         ' Val reads only the leading number: "12ab" gives 12 and
                                         ' "ab" gives 0, so bad text saves as 0 rather than
@@ -294,8 +293,8 @@ Public Class CommonDataController
                                         dr(fieldNames(i)) = DBNull.Value
                                     End If
                                 Else
-                                    cValue = (dTy Is Type.GetType("System.DateTime"))
-                                    If cValue Then
+                                    typeMatches = (dTy Is Type.GetType("System.DateTime"))
+                                    If typeMatches Then
                                         If clientDataFields(i).Length Then
                                             ' Dates travel as OLE Automation numbers. The whole
                                             ' part counts days from the base date and the fraction
@@ -306,8 +305,8 @@ Public Class CommonDataController
                                             dr(fieldNames(i)) = DBNull.Value
                                         End If
                                     Else
-                                        cValue = (dTy Is Type.GetType("System.Decimal"))
-                                        If cValue Then
+                                        typeMatches = (dTy Is Type.GetType("System.Decimal"))
+                                        If typeMatches Then
                                             ' Decimal and other types get the raw text and rely on
                                             ' the column's conversion; empty text stores a null.
                                             ' Unparsable text raises, and the method returns "0".
@@ -317,18 +316,18 @@ Public Class CommonDataController
                                                 dr(fieldNames(i)) = DBNull.Value
                                             End If
                                         Else
-                                            cValue = (dTy Is Type.GetType("System.String"))
-                                            If cValue Then
+                                            typeMatches = (dTy Is Type.GetType("System.String"))
+                                            If typeMatches Then
                                                 If clientDataFields(i).Length Then
                                                     Dim stx As String = clientDataFields(i)
                                                     ' Text values arrive with CR, LF and tab encoded
-                                                    ' between Chr(11) marks, since raw ones would break
-                                                    ' the tab and CRLF framing. For example, "a",
-                                                    ' Chr(11), "TAB", Chr(11), "b" becomes "a", tab,
-                                                    ' "b".
-                                                    stx = Replace(stx, Chr(11) & "CR" & Chr(11), vbCr)
-                                                    stx = Replace(stx, Chr(11) & "LF" & Chr(11), vbLf)
-                                                    stx = Replace(stx, Chr(11) & "TAB" & Chr(11), vbTab)
+                                                    ' between vertical-tab marks, since raw ones would
+                                                    ' break the tab and CRLF framing. For example, "a",
+                                                    ' vbVerticalTab, "TAB", vbVerticalTab, "b" becomes
+                                                    ' "a", tab, "b".
+                                                    stx = Replace(stx, vbVerticalTab & "CR" & vbVerticalTab, vbCr)
+                                                    stx = Replace(stx, vbVerticalTab & "LF" & vbVerticalTab, vbLf)
+                                                    stx = Replace(stx, vbVerticalTab & "TAB" & vbVerticalTab, vbTab)
                                                     dr(fieldNames(i)) = stx
                                                 Else
                                                     dr(fieldNames(i)) = DBNull.Value
@@ -348,7 +347,7 @@ Public Class CommonDataController
                         .EndEdit()
                     End With
 
-                    If existed Then
+                    If addNewRow Then
                         dt.Rows.Add(dr)
                     End If
 
@@ -362,7 +361,7 @@ Public Class CommonDataController
                     Dim dtChanged As DataTable = dt.GetChanges
                     oleDbDataAdapter.Update(dtChanged)
 
-                    If existed Then
+                    If addNewRow Then
                         ' Runs on the same open connection right after Update, so @@IDENTITY gives
                         ' the key of the row just inserted.
                         cmd.CommandText = "SELECT @@IDENTITY"
@@ -393,8 +392,7 @@ Public Class CommonDataController
     Friend Function SaveDataSetBySql(ByVal Sql As String, ByVal Data As String, ByVal AddIfNotExists As Boolean) As String
         Dim returnVal As String = "0"
         Dim msgStr As String = ""
-        Dim msgErr As String = ""
-        Dim existed As Boolean = False
+        Dim addNewRow As Boolean = False
         Dim dbCnn As OleDb.OleDbConnection = GetAdoConnection()
         If dbCnn IsNot Nothing Then
             Try
@@ -404,7 +402,7 @@ Public Class CommonDataController
 
                 Dim oleDbDataAdapter As OleDb.OleDbDataAdapter
                 Dim ds As DataSet
-                Dim dt As New DataTable
+                Dim dt As DataTable
                 Dim cmd As OleDb.OleDbCommand
 
                 Dim dr As DataRow = Nothing
@@ -420,7 +418,7 @@ Public Class CommonDataController
                 Else
                     If AddIfNotExists Then
                         dr = dt.NewRow()
-                        existed = True
+                        addNewRow = True
                     End If
                 End If
 
@@ -433,46 +431,46 @@ Public Class CommonDataController
                         .BeginEdit()
                         For i = 0 To fieldNames.Length - 1
                             Dim dTy As Type = dt.Columns(fieldNames(i)).DataType
-                            Dim cValue As Boolean = (dTy Is Type.GetType("System.Boolean"))
+                            Dim typeMatches As Boolean = (dTy Is Type.GetType("System.Boolean"))
 
-                            If cValue Then
+                            If typeMatches Then
                                 If clientDataFields(i).Length Then
                                     dr(fieldNames(i)) = CBool(clientDataFields(i))
                                 Else
                                     dr(fieldNames(i)) = DBNull.Value
                                 End If
                             Else
-                                cValue = (dTy Is Type.GetType("System.Int32"))
-                                If cValue Then
+                                typeMatches = (dTy Is Type.GetType("System.Int32"))
+                                If typeMatches Then
                                     If clientDataFields(i).Length Then
                                         dr(fieldNames(i)) = Val(clientDataFields(i))
                                     Else
                                         dr(fieldNames(i)) = DBNull.Value
                                     End If
                                 Else
-                                    cValue = (dTy Is Type.GetType("System.DateTime"))
-                                    If cValue Then
+                                    typeMatches = (dTy Is Type.GetType("System.DateTime"))
+                                    If typeMatches Then
                                         If clientDataFields(i).Length Then
                                             dr(fieldNames(i)) = Date.FromOADate(Val(clientDataFields(i)))
                                         Else
                                             dr(fieldNames(i)) = DBNull.Value
                                         End If
                                     Else
-                                        cValue = (dTy Is Type.GetType("System.Decimal"))
-                                        If cValue Then
+                                        typeMatches = (dTy Is Type.GetType("System.Decimal"))
+                                        If typeMatches Then
                                             If clientDataFields(i).Length Then
                                                 dr(fieldNames(i)) = clientDataFields(i)
                                             Else
                                                 dr(fieldNames(i)) = DBNull.Value
                                             End If
                                         Else
-                                            cValue = (dTy Is Type.GetType("System.String"))
-                                            If cValue Then
+                                            typeMatches = (dTy Is Type.GetType("System.String"))
+                                            If typeMatches Then
                                                 If clientDataFields(i).Length Then
                                                     Dim stx As String = clientDataFields(i)
-                                                    stx = Replace(stx, Chr(11) & "CR" & Chr(11), vbCr)
-                                                    stx = Replace(stx, Chr(11) & "LF" & Chr(11), vbLf)
-                                                    stx = Replace(stx, Chr(11) & "TAB" & Chr(11), vbTab)
+                                                    stx = Replace(stx, vbVerticalTab & "CR" & vbVerticalTab, vbCr)
+                                                    stx = Replace(stx, vbVerticalTab & "LF" & vbVerticalTab, vbLf)
+                                                    stx = Replace(stx, vbVerticalTab & "TAB" & vbVerticalTab, vbTab)
                                                     dr(fieldNames(i)) = stx
                                                 Else
                                                     dr(fieldNames(i)) = DBNull.Value
@@ -492,7 +490,7 @@ Public Class CommonDataController
                         .EndEdit()
                     End With
 
-                    If existed Then
+                    If addNewRow Then
                         dt.Rows.Add(dr)
                     End If
 
@@ -504,7 +502,7 @@ Public Class CommonDataController
                     Dim dtChanged As DataTable = dt.GetChanges
                     oleDbDataAdapter.Update(dtChanged)
 
-                    If existed Then
+                    If addNewRow Then
                         cmd.CommandText = "SELECT @@IDENTITY"
                         returnVal = cmd.ExecuteScalar
                     Else

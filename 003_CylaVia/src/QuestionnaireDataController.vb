@@ -231,7 +231,6 @@ Public Class QuestionnaireDataController
         ' Stays "0" when no row matches and AddIfNotExists is False, or when any step fails.
         Dim RowId As String = "0"
         Dim HtmlError As String = ""
-        Dim DebugInformation As String = ""
         Dim AddNewRow As Boolean = False
         Dim Dbase As OleDbConnection = GetAdoConnection()
 
@@ -249,7 +248,6 @@ Public Class QuestionnaireDataController
                 DataAdapter = New OleDbDataAdapter(SqlCommand)
                 Ds = New DataSet
                 DataAdapter.Fill(Ds)
-                Dt = New DataTable
                 Dt = Ds.Tables(0)
 
                 If Dt.Rows.Count <> 0 Then
@@ -351,7 +349,7 @@ Public Class QuestionnaireDataController
                     SQLcb.QuotePrefix = "["
                     SQLcb.QuoteSuffix = "]"
 
-                    Dim osql = SQLcb.GetUpdateCommand()
+                    SQLcb.GetUpdateCommand()
 
 
                     Dim ChangedRows As DataTable = Dt.GetChanges()
@@ -393,7 +391,6 @@ Public Class QuestionnaireDataController
     Friend Function SaveDataSetBySql(ByVal Sql As String, ByVal Data As String, ByVal AddIfNotExists As Boolean) As String
         Dim RowId As String = "0"
         Dim HtmlError As String = ""
-        Dim DebugInformation As String = ""
         Dim AddNewRow As Boolean = False
         Dim Dbase As OleDbConnection = GetAdoConnection()
         
@@ -412,7 +409,6 @@ Public Class QuestionnaireDataController
                 DataAdapter = New OleDbDataAdapter(SqlCommand)
                 Ds = New DataSet
                 DataAdapter.Fill(Ds)
-                Dt = New DataTable
                 Dt = Ds.Tables(0)
 
                 If Dt.Rows.Count <> 0 Then
@@ -497,7 +493,7 @@ Public Class QuestionnaireDataController
                     SQLcb.QuotePrefix = "["
                     SQLcb.QuoteSuffix = "]"
 
-                    Dim osql = SQLcb.GetUpdateCommand()
+                    SQLcb.GetUpdateCommand()
 
 
                     Dim ChangedRows As DataTable = Dt.GetChanges()
