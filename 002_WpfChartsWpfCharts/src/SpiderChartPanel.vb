@@ -20,7 +20,7 @@ Public Class SpiderChartPanel
     ''' <summary>
     ''' One tooltip per panel, reused for every hover target.
     ''' </summary>
-    Dim t As New ToolTip
+    Dim ChartToolTip As New ToolTip
 
 #Region "Properties"
 
@@ -337,15 +337,15 @@ Public Class SpiderChartPanel
             End If
             Dim VerticalAxisStartPoint = ChartRect.TopLeft
 
-            Dim AxisCount As Integer = -1
+            Dim AxisIndex As Integer = -1
             Dim rvWidth As Double = ChartRect.Width * 0.1
 
             Dim UseVisualChild As Boolean = True
             If UseVisualChild Then
                 If Not AxisFontSize = 0 Then
                     For Each CurrentElement As UIElement In Me.Children
-                        AxisCount += 1
-                        Dim tb = Axis(AxisCount).Name
+                        AxisIndex += 1
+                        Dim tb = Axis(AxisIndex).Name
                         ' The text is built only to measure its width. The brush plays no part in
                         ' the result, and the culture is fixed so the measured width does not
                         ' depend on the machine.
@@ -427,7 +427,7 @@ Public Class SpiderChartPanel
 
     Public Property ShowSpots As Boolean
         Get
-            Return CInt(GetValue(ShowSpotsProperty)) <> 0
+            Return CBool(GetValue(ShowSpotsProperty))
         End Get
         Set(ByVal value As Boolean)
             SetValue(ShowSpotsProperty, value)
@@ -443,7 +443,7 @@ Public Class SpiderChartPanel
     Private Shared Sub OnShowSpotsChanged(ByVal d As DependencyObject, _
                                       ByVal e As DependencyPropertyChangedEventArgs)
         Dim ch As SpiderChartPanel = CType(d, SpiderChartPanel)
-        ch.OnShowSpotsChanged(CInt(e.OldValue) <> 0, ch.ShowSpots)
+        ch.OnShowSpotsChanged(CBool(e.OldValue), ch.ShowSpots)
     End Sub
     Protected Overridable Sub OnShowSpotsChanged(ByVal oldShowSpots As Boolean, _
                                              ByVal newShowSpots As Boolean)
@@ -451,7 +451,7 @@ Public Class SpiderChartPanel
 
     Public Property ShowAverage As Boolean
         Get
-            Return CInt(GetValue(ShowAverageProperty)) <> 0
+            Return CBool(GetValue(ShowAverageProperty))
         End Get
         Set(ByVal value As Boolean)
             SetValue(ShowAverageProperty, value)
@@ -467,7 +467,7 @@ Public Class SpiderChartPanel
     Private Shared Sub OnShowAverageChanged(ByVal d As DependencyObject,
                                      ByVal e As DependencyPropertyChangedEventArgs)
         Dim ch As SpiderChartPanel = CType(d, SpiderChartPanel)
-        ch.OnShowAverageChanged(CInt(e.OldValue) <> 0, ch.ShowAverage)
+        ch.OnShowAverageChanged(CBool(e.OldValue), ch.ShowAverage)
     End Sub
     Protected Overridable Sub OnShowAverageChanged(oldShowAverage As Boolean,
                                             newShowAverage As Boolean)
@@ -491,7 +491,7 @@ Public Class SpiderChartPanel
                         SetValue(ValueAreasUnderGridProperty, False)
                 End Select
             End If
-            Return CInt(GetValue(ValueAreasUnderGridProperty)) <> 0
+            Return CBool(GetValue(ValueAreasUnderGridProperty))
         End Get
         Set(ByVal value As Boolean)
             SetValue(ValueAreasUnderGridProperty, value)
@@ -507,7 +507,7 @@ Public Class SpiderChartPanel
     Private Shared Sub OnValueAreasUnderGridChanged(ByVal d As DependencyObject,
                                      ByVal e As DependencyPropertyChangedEventArgs)
         Dim ch As SpiderChartPanel = CType(d, SpiderChartPanel)
-        ch.OnValueAreasUnderGridChanged(CInt(e.OldValue) <> 0, ch.ValueAreasUnderGrid)
+        ch.OnValueAreasUnderGridChanged(CBool(e.OldValue), ch.ValueAreasUnderGrid)
     End Sub
     Protected Overridable Sub OnValueAreasUnderGridChanged(oldValueAreasUnderGrid As Boolean,
                                             newValueAreasUnderGrid As Boolean)
@@ -953,7 +953,7 @@ Public Class SpiderChartPanel
             Case ChartTypeConstants.SpiderChart
                 If LineCount Then
                     For Each line In Lines
-                        Dim AxisCount1 = line.PointDataSource.Count
+                        Dim PointCount = line.PointDataSource.Count
 
                         Dim AxisValueForCurrentItem As Double = 0
                         If line.PointDataSource.Count Then
@@ -963,7 +963,7 @@ Public Class SpiderChartPanel
                             AxisValueForCurrentItem = AxisValueForCurrentItem / line.PointDataSource.Count
                         End If
 
-                        Dim CurrentAxisAngleInradians As Double = 0
+                        Dim CurrentAxisAngleInDegrees As Double = 0
                         Dim axisRadiusForCurrentItem As Double
                         If ShowAverage Then
                             axisRadiusForCurrentItem = ((AxisValueForCurrentItem - Minimum) * ChartMaxRadius) / range
@@ -973,11 +973,11 @@ Public Class SpiderChartPanel
                             axisRadiusForCurrentItem = ((CDbl((line.PointDataSource(0).Value) - Minimum) * ChartMaxRadius) / range)
                         End If
 
-                        Dim PointOnLineForCurrentItem As Point = GetPoint(CircleCenter, axisRadiusForCurrentItem, CurrentAxisAngleInradians)
+                        Dim PointOnLineForCurrentItem As Point = GetPoint(CircleCenter, axisRadiusForCurrentItem, CurrentAxisAngleInDegrees)
 
                         Dim lastPoint As Point
-                        Dim newPointCollection As New PointCollection(AxisCount1)
-                        Dim newPointCollection1 As New PointCollection(AxisCount1)
+                        Dim newPointCollection As New PointCollection(PointCount)
+                        Dim averagePointCollection As New PointCollection(PointCount)
                         Dim pathFigure As New PathFigure()
                         pathFigure.StartPoint = PointOnLineForCurrentItem
                         pathFigure.Segments = New PathSegmentCollection()
@@ -985,7 +985,7 @@ Public Class SpiderChartPanel
                             ' Point k sits on axis k. With 5 axes the step is 72 degrees, or -72
                             ' when counterclockwise. Points beyond the axis count wrap around the
                             ' circle again.
-                            Dim TemporaryAxisAngleInDegrees = CurrentAxisAngleInradians + (k * primaryAxisAngleInDegrees)
+                            Dim TemporaryAxisAngleInDegrees = CurrentAxisAngleInDegrees + (k * primaryAxisAngleInDegrees)
 
                             axisRadiusForCurrentItem = ((CDbl((line.PointDataSource(k).Value) - Minimum)) * ChartMaxRadius) / range
                             lastPoint = GetPoint(CircleCenter, axisRadiusForCurrentItem, TemporaryAxisAngleInDegrees)
@@ -1006,7 +1006,7 @@ Public Class SpiderChartPanel
                             End If
 
                             newPointCollection.Add(lastPoint)
-                            newPointCollection1.Add(averagePoint)
+                            averagePointCollection.Add(averagePoint)
 
                             If Me.ShowSpots Then
                                 Dim p = line.PointDataSource(k)
@@ -1223,8 +1223,8 @@ Public Class SpiderChartPanel
             Case ChartTypeConstants.SeltavelChart, ChartTypeConstants.PieChart, ChartTypeConstants.StrategyHouseChart
                 For i = 0 To Ticks - 1
                     Dim TickRadius As Double = TickRadiusDistance + (i * TickRadiusInterval)
-                    Dim TickAngleInRadians As Double = 0
-                    Dim TickPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInRadians)
+                    Dim TickAngleInDegrees As Double = 0
+                    Dim TickPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInDegrees)
                     dc.DrawEllipse(Nothing, SolidPen, CircleCenter, TickRadius, TickRadius)
                     ' The label sits just above the tick's 12 o'clock point.
                     TickPoint = New Point(TickPoint.X, TickPoint.Y - (LabelFontSize * 1.2))
@@ -1236,15 +1236,15 @@ Public Class SpiderChartPanel
             Case ChartTypeConstants.SpiderChart
                 For i = 0 To Ticks - 1
                     Dim TickRadius As Double = TickRadiusDistance + (i * TickRadiusInterval)
-                    Dim TickAngleInRadians As Double = 0
-                    Dim TickPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInRadians)
+                    Dim TickAngleInDegrees As Double = 0
+                    Dim TickPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInDegrees)
 
                     For axisIndex = 0 To AxisCount - 1
                         ' Walks the ring through every axis angle. The last step is a full turn
                         ' back to the top, which closes the polygon, and the label is placed at
                         ' that top point.
-                        TickAngleInRadians = (axisIndex + 1) * primaryAxisAngleInDegrees
-                        Dim LastPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInRadians)
+                        TickAngleInDegrees = (axisIndex + 1) * primaryAxisAngleInDegrees
+                        Dim LastPoint As Point = GetPoint(CircleCenter, TickRadius, TickAngleInDegrees)
                         dc.DrawLine(DashedPen, TickPoint, LastPoint)
                         TickPoint = LastPoint
                     Next
@@ -1283,14 +1283,14 @@ Public Class SpiderChartPanel
                 ' the same in either direction, so the spokes still meet the slice edges drawn in
                 ' OnRender.
                 For i = 0 To LineCount - 1
-                    Dim PrimaryAxisAngleInRadiansOfCurrentItem As Double = i * primaryAxisAngleInDegrees
-                    Dim point As Point = GetPoint(CircleCenter, TickRadiusLastDistance, PrimaryAxisAngleInRadiansOfCurrentItem)
+                    Dim PrimaryAxisAngleInDegreesOfCurrentItem As Double = i * primaryAxisAngleInDegrees
+                    Dim point As Point = GetPoint(CircleCenter, TickRadiusLastDistance, PrimaryAxisAngleInDegreesOfCurrentItem)
                     dc.DrawLine(Pen, CircleCenter, point)
                 Next
             Case ChartTypeConstants.SpiderChart
                 For i = 0 To AxisCount - 1
-                    Dim PrimaryAxisAngleInRadiansOfCurrentItem As Double = i * primaryAxisAngleInDegrees
-                    Dim point As Point = GetPoint(CircleCenter, TickRadiusLastDistance, PrimaryAxisAngleInRadiansOfCurrentItem)
+                    Dim PrimaryAxisAngleInDegreesOfCurrentItem As Double = i * primaryAxisAngleInDegrees
+                    Dim point As Point = GetPoint(CircleCenter, TickRadiusLastDistance, PrimaryAxisAngleInDegreesOfCurrentItem)
                     dc.DrawLine(Pen, CircleCenter, point)
                 Next
             Case ChartTypeConstants.BarChart
@@ -1359,14 +1359,14 @@ Public Class SpiderChartPanel
                 Tb.TextWrapping = TextWrapping.Wrap
                 Sp.Children.Add(Tb)
 
-                t.Content = Sp
+                ChartToolTip.Content = Sp
             Else
-                t.Content = ToolTipText
+                ChartToolTip.Content = ToolTipText
             End If
 
-            t.StaysOpen = True
-            t.MaxWidth = 330
-            t.IsOpen = True
+            ChartToolTip.StaysOpen = True
+            ChartToolTip.MaxWidth = 330
+            ChartToolTip.IsOpen = True
         End If
     End Function
 
@@ -1502,10 +1502,8 @@ Public Class SpiderChartPanel
             Case ChartTypeConstants.SeltavelChart, ChartTypeConstants.SpiderChart, ChartTypeConstants.StrategyHouseChart
                 ' One step per child. Charts other than spider start half a step in, so labels sit
                 ' in the middle of their slice, matching the axis circles drawn in OnRender.
-                Dim primaryAxisAngleInDegrees1 = 360 / Children.Count * (Math.PI / 180)
-                If Counterclockwise Then primaryAxisAngleInDegrees1 = -primaryAxisAngleInDegrees1
                 If Not ChartType = ChartTypeConstants.SpiderChart Then
-                    radian += primaryAxisAngleInDegrees1 / 2
+                    radian += primaryAxisAngleInRadian / 2
                 End If
                 For Each CurrentElement As UIElement In Me.Children
                     Dim PointOnCircle As New Point(Math.Sin(radian) * AxisValuesRadius, -Math.Cos(radian) * AxisValuesRadius)
@@ -1536,7 +1534,7 @@ Public Class SpiderChartPanel
 
                     CurrentElement.Arrange(New Rect(point.X, point.Y, CurrentElement.DesiredSize.Width, CurrentElement.DesiredSize.Height))
 
-                    radian += primaryAxisAngleInDegrees1
+                    radian += primaryAxisAngleInRadian
                 Next
             Case ChartTypeConstants.BarChart
                 ' In this case radian holds a vertical offset in pixels. It starts at half a row
@@ -1576,25 +1574,21 @@ Public Class SpiderChartPanel
 
     Public Function CreateToolTipRectangle(ByVal Rect As Rect, Pen As Pen, Fill As Brush, ToolTipText As String) As UIElement
 
-        Dim trianglePolygon As New System.Windows.Shapes.Polygon()
+        Dim rectanglePolygon As New System.Windows.Shapes.Polygon()
 
         ' Setting the "Stroke" and "Fill" properties of the polygon
-        trianglePolygon.Stroke = If(Pen IsNot Nothing, Pen.Brush, Brushes.White)
+        rectanglePolygon.Stroke = If(Pen IsNot Nothing, Pen.Brush, Brushes.White)
         ' With no pen, the outline falls back to a white brush with zero thickness.
-        trianglePolygon.StrokeThickness = If(Pen IsNot Nothing, Pen.Thickness, 0)
-        trianglePolygon.Fill = Fill
+        rectanglePolygon.StrokeThickness = If(Pen IsNot Nothing, Pen.Thickness, 0)
+        rectanglePolygon.Fill = Fill
 
         ' Setting the "HorizontalAlignment" and "VerticalAlignment" properties of the polygon
-        trianglePolygon.HorizontalAlignment = HorizontalAlignment.Center
-        trianglePolygon.VerticalAlignment = VerticalAlignment.Center
+        rectanglePolygon.HorizontalAlignment = HorizontalAlignment.Center
+        rectanglePolygon.VerticalAlignment = VerticalAlignment.Center
 
         ' Setting the "Width" and "Height" of the polygon
-        trianglePolygon.Width = Rect.Width
-        trianglePolygon.Height = Rect.Height
-        Dim p1 As New Point(-trianglePolygon.Width / 2, -trianglePolygon.Height / 2)
-        Dim p2 As New Point(-trianglePolygon.Width / 2, trianglePolygon.Height / 2)
-        Dim p3 As New Point(trianglePolygon.Width / 2, trianglePolygon.Height / 2)
-        Dim p4 As New Point(trianglePolygon.Width / 2, -trianglePolygon.Height / 2)
+        rectanglePolygon.Width = Rect.Width
+        rectanglePolygon.Height = Rect.Height
 
         ' Setting the "Points" property of the polygon
         Dim newPoints As New PointCollection() From {
@@ -1603,18 +1597,18 @@ Public Class SpiderChartPanel
             Rect.BottomRight,
             Rect.BottomLeft
         }
-        trianglePolygon.Points = newPoints
+        rectanglePolygon.Points = newPoints
 
         ' A tooltip is attached only when text is given, and it is prefixed with "Tooltip: ".
         If Not String.IsNullOrEmpty(ToolTipText) Then
             Dim tb As New ToolTip()
             tb.Content = "Tooltip: " & ToolTipText
-            trianglePolygon.ToolTip = tb
+            rectanglePolygon.ToolTip = tb
         End If
 
-        trianglePolygon.Visibility = Windows.Visibility.Visible
+        rectanglePolygon.Visibility = Windows.Visibility.Visible
 
-        Return trianglePolygon
+        Return rectanglePolygon
     End Function
 
     Private Function CreateDrawingVisualRectangle(ByVal ToolTipText As String) As DrawingVisual
@@ -1670,15 +1664,15 @@ Public Class SpiderChartPanel
     Private Sub Chart_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         Dim pos As Point = e.GetPosition(CType(sender, UIElement))
 
-        If t.IsOpen Then
-            t.IsOpen = False
+        If ChartToolTip.IsOpen Then
+            ChartToolTip.IsOpen = False
         End If
     End Sub
     Private Sub Chart_MouseEnter(ByVal sender As Object, ByVal e As MouseEventArgs)
         Dim pos As Point = e.GetPosition(CType(sender, UIElement))
 
-        If t.IsOpen Then
-            t.IsOpen = False
+        If ChartToolTip.IsOpen Then
+            ChartToolTip.IsOpen = False
         End If
 
         ' Hit-testing runs when the pointer enters the panel and again as it moves. All items are
@@ -1695,8 +1689,8 @@ Public Class SpiderChartPanel
         Next
     End Sub
     Private Sub Chart_MouseLeave(ByVal sender As Object, ByVal e As MouseEventArgs)
-        If t.IsOpen Then
-            t.IsOpen = False
+        If ChartToolTip.IsOpen Then
+            ChartToolTip.IsOpen = False
         End If
     End Sub
 
