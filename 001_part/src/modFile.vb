@@ -399,7 +399,7 @@ Public Module modFile
 		End If
 
 		' Double quotes are removed first, so a quoted path such as "C:\a b.txt" gives "a b".
-		File = File.Replace(Convert.ToChar(34), "")
+		File = File.Replace(ControlChars.Quote, "")
 
 		Dim Title As String = Path.GetFileNameWithoutExtension(File)
 
@@ -799,10 +799,10 @@ Public Module modFile
 
 		Try
 
-			Dim detinationDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(destinationPath)
+			Dim destinationDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(destinationPath)
 
-			If Not detinationDirectory.Exists Then
-				detinationDirectory.Create()
+			If Not destinationDirectory.Exists Then
+				destinationDirectory.Create()
 			End If
 
 			Dim sourceDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(sourcePath)
@@ -1136,7 +1136,7 @@ Public Module modFile
 
 	Public Sub WriteIni(IniFileName As String, Section As String, Key As String, Value As String)
 
-		Dim Result As Integer = WritePrivateProfileString(Section, Key, Value, IniFileName)
+		WritePrivateProfileString(Section, Key, Value, IniFileName)
 
 	End Sub
 
@@ -1155,7 +1155,7 @@ Public Module modFile
 
 #Region "Cloud Drives"
 
-	Public Function GetCloudFolderPath(Optional CloudFolderId As CloudFolderIdConstants = 0) As String
+	Public Function GetCloudFolderPath(Optional CloudFolderId As CloudFolderIdConstants = CloudFolderIdConstants.DropBox) As String
 
 		Dim Path As String = Nothing
 
@@ -1208,14 +1208,14 @@ Public Module modFile
 
 	End Function
 
-	Public Function CloudFolderExists(Optional CloudFolderId As CloudFolderIdConstants = 0) As Boolean
+	Public Function CloudFolderExists(Optional CloudFolderId As CloudFolderIdConstants = CloudFolderIdConstants.DropBox) As Boolean
 		Dim Path = GetCloudFolderPath(CloudFolderId)
 
 		Return DirectoryExists(Path)
 
 	End Function
 
-	Public Function CloudFolderImage(Optional CloudFolderId As CloudFolderIdConstants = 0) As System.Drawing.Image
+	Public Function CloudFolderImage(Optional CloudFolderId As CloudFolderIdConstants = CloudFolderIdConstants.DropBox) As System.Drawing.Image
 		Dim Path As String = Nothing
 
 		Select Case CloudFolderId
