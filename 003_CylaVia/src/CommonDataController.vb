@@ -157,24 +157,24 @@ Public Class CommonDataController
                         Dim rowData = ""
 
                         If FieldNames.Length Then
-                            Dim fieldNamess() As String = Split(FieldNames, vbTab)
-                            For k = 0 To fieldNamess.Length - 1
+                            Dim fieldList() As String = Split(FieldNames, vbTab)
+                            For k = 0 To fieldList.Length - 1
                                 ' A name that is not a column raises, and Nothing is returned.
-                                Dim dTy As Type = dt.Columns(fieldNamess(k)).DataType
-                                If dTy Is Type.GetType("System.Boolean") AndAlso Not IsDBNull(dt.Rows(j)(fieldNamess(k))) Then
+                                Dim dTy As Type = dt.Columns(fieldList(k)).DataType
+                                If dTy Is Type.GetType("System.Boolean") AndAlso Not IsDBNull(dt.Rows(j)(fieldList(k))) Then
                                     ' CInt of a Boolean gives -1 for True and 0 for False, so
                                     ' flags go out as "-1" or "0". A null one goes out empty.
-                                    rowData = rowData & vbTab & CInt(dt.Rows(j)(fieldNamess(k)))
+                                    rowData = rowData & vbTab & CInt(dt.Rows(j)(fieldList(k)))
                                 ElseIf dTy Is Type.GetType("System.String") Then
                                     ' CR, LF and tab go out between vertical-tab marks, as the save
                                     ' side reads them, so they do not break the tab and CRLF framing.
-                                    Dim stx As String = dt.Rows(j)(fieldNamess(k)).ToString
+                                    Dim stx As String = dt.Rows(j)(fieldList(k)).ToString
                                     stx = Replace(stx, vbCr, vbVerticalTab & "CR" & vbVerticalTab)
                                     stx = Replace(stx, vbLf, vbVerticalTab & "LF" & vbVerticalTab)
                                     stx = Replace(stx, vbTab, vbVerticalTab & "TAB" & vbVerticalTab)
                                     rowData = rowData & vbTab & stx
                                 Else
-                                    rowData = rowData & vbTab & dt.Rows(j)(fieldNamess(k))
+                                    rowData = rowData & vbTab & dt.Rows(j)(fieldList(k))
                                 End If
                             Next
                         Else
