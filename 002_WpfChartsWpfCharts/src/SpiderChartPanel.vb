@@ -769,7 +769,6 @@ Public Class SpiderChartPanel
         If Counterclockwise Then primaryAxisAngleInDegrees = -primaryAxisAngleInDegrees
 
         Dim CircleCenter As Point = CenterPoint
-        Dim CircleRadius As Double = MaxSize / 2
         Dim ChartMaxRadius = MaxRadius
 
         Dim TickRadiusDistance As Double = ChartMaxRadius / Ticks ' Radius between center and first tick
@@ -1125,7 +1124,6 @@ Public Class SpiderChartPanel
                     AxisAngleInRadiansOfCurrentItem += AxisAngleInRadians / 2
             End Select
 
-            Dim rnd As New Random(Now.Millisecond)
             Dim AxisIndex As Integer = -1
             If Me.ChartType = ChartTypeConstants.BarChart Then
                 Dim CellHeight As Double = ChartVerticalAxisRect.Height / AxisCount
@@ -1207,7 +1205,6 @@ Public Class SpiderChartPanel
         End Select
 
         Dim CircleCenter As Point = CenterPoint
-        Dim CircleRadius As Double = MaxSize / 2
         Dim ChartMaxRadius = MaxRadius
 
         ' The rings are evenly spaced: the first sits at R/Ticks and each next one R/Ticks further
@@ -1662,7 +1659,6 @@ Public Class SpiderChartPanel
     End Class
     Dim DrawItems As New List(Of DrawItem)
     Private Sub Chart_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
-        Dim pos As Point = e.GetPosition(CType(sender, UIElement))
 
         If ChartToolTip.IsOpen Then
             ChartToolTip.IsOpen = False
